@@ -241,7 +241,7 @@ Public Class iMLTabs
             If _scriptPath IsNot Nothing Then Return ResolveUrl(_scriptPath)
 
             Try
-                Return ResolveUrl(Configuration.ConfigurationManager.AppSettings(_WCScriptPath))
+                Return ResolveUrl(System.Configuration.ConfigurationManager.AppSettings(_WCScriptPath))
             Catch
                 Try
                     Return ResolveUrl("~/Scripts/iMLTabs.js")
@@ -475,6 +475,7 @@ Public Class iMLTabs
         Dim element As String, Elements() As String
         URL = ResolveUrl(Left(URL, QMark))
         For Each element In Seperator
+            If Len(element) = 0 Then Continue For
             Elements = Split(element, "=", 2)
             If Elements.Length = 2 Then
                 URL &= "&" & Web.HttpContext.Current.Server.UrlEncode(Elements(0)) & "=" & Web.HttpContext.Current.Server.UrlEncode(Elements(1))
