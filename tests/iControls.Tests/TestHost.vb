@@ -6,6 +6,9 @@ Imports System.Web.UI
 ''' Gives a control the HttpContext and Page that ASP.NET would, and renders it to a string.
 ''' </summary>
 Friend Module TestHost
+    ''' <summary>The SQL Server stand-in that tests/run.sh starts with example/seed.sql.</summary>
+    Friend Const StandInConnection As String = "Data Source=127.0.0.1,14333;Initial Catalog=master;User ID=sa;Password=stand-in"
+
     Friend Function NewPage(Optional query As String = "") As Page
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
