@@ -40,11 +40,11 @@ Public Class CheckboxValidator
     End Sub
 
     Protected Sub ClientScript()
-        ' first, lets add an attribute to our validator span ... 
-        ' an &lt;evaluationfunction&gt; attribute ... and pass the
-        ' value for a client-side JavaScript function name that 
-        ' will tell the client that this validator is valid ... 
-        Attributes.Item("evaluationfunction") = "cb_verify"
+        ' first, lets give our validator span an evaluationfunction
+        ' expando property ... and pass the value for a client-side
+        ' JavaScript function name that will tell the client that
+        ' this validator is valid ...
+        Page.ClientScript.RegisterExpandoAttribute(ClientID, "evaluationfunction", "cb_verify")
 
         ' here we just write the client-side function which
         ' returns true if the checkbox is checked ...

@@ -297,7 +297,7 @@ Public Class iCompositeDropDownList
                 ddlList.Items.Add(New ListItem(_txtOtherItemText, _txtOtherItemValue))
                 ' Other is always appended last, so its index is Count - 1. The attribute is
                 ' rendered on the select element, and the client toggle script compares
-                ' selectedIndex against it.
+                ' selectedIndex against it with getAttribute.
                 ddlList.Attributes.Add("otindx", CStr(ddlList.Items.Count - 1))
             End If
 
@@ -344,7 +344,7 @@ Public Class iCompositeDropDownList
         ' per type, so only the first registration on a page is emitted, and every instance on
         ' that page uses that option.
         strStartupScript = "function iCDDLToggleOther(ddlID, txtID) {" + _
-                                " if (document.getElementById(ddlID).selectedIndex == document.getElementById(ddlID).otindx) {" + _
+                                " if (document.getElementById(ddlID).selectedIndex == document.getElementById(ddlID).getAttribute('otindx')) {" + _
                                 " document.getElementById(txtID).style." & IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "display = ''", "visibility = ''") & "; document.getElementById(txtID).focus(); } " + _
                                 "else {  " + " document.getElementById(txtID).style." & _
                                 IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "display = 'none'", "visibility = 'hidden'") & _
@@ -395,14 +395,14 @@ Public Class iCompositeDropDownList
         End If
 
         'Set Hide Properties
-        txtOther.Style(System.Enum.GetName(GetType(TextBoxHideOpt), _txtOtherHideProperty)) = IIf(ddlList.SelectedIndex = ddlList.Attributes("otindx"), "''", IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "'none'", "'hidden'"))
+        txtOther.Style(System.Enum.GetName(GetType(TextBoxHideOpt), _txtOtherHideProperty)) = IIf(ddlList.SelectedIndex = ddlList.Attributes("otindx"), "", IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "none", "hidden"))
 
     End Sub
 
     Sub ddlListSelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         ' The enum member name is used as the CSS property key, so renaming Visibility or
         ' Display changes the emitted style.
-        txtOther.Style(System.Enum.GetName(GetType(TextBoxHideOpt), _txtOtherHideProperty)) = IIf(ddlList.SelectedIndex = ddlList.Attributes("otindx"), "''", IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "'none'", "'hidden'"))
+        txtOther.Style(System.Enum.GetName(GetType(TextBoxHideOpt), _txtOtherHideProperty)) = IIf(ddlList.SelectedIndex = ddlList.Attributes("otindx"), "", IIf(_txtOtherHideProperty = TextBoxHideOpt.Display, "none", "hidden"))
     End Sub
 
     ''' <summary>
