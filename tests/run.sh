@@ -1,10 +1,14 @@
 #!/usr/bin/env bash
-# Builds everything, starts the SQL Server stand-in on the example's seed data, runs the tests, stops it.
+# Builds everything and starts the example (example/start.sh: the SQL Server stand-in on seed.sql, the page host),
+# runs the tests against them, then stops them.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-dotnet build iControls.slnx
-dotnet stubs/SqlServerStandIn/bin/Debug/net10.0/SqlServerStandIn.dll 14333 example/seed.sql &
-standin=$!
-trap 'kill $standin 2>/dev/null || true' EXIT
-for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14333) 2>/dev/null && break; sleep 0.2; done
+log=$(mktemp)
+bash example/start.sh > "$log" 2>&1 &
+example=$!
+trap 'kill -TERM $example 2>/dev/null; wait $example 2>/dev/null; rm -f "$log"' EXIT
+until grep -q "iControls example:" "$log"; do
+  kill -0 $example 2>/dev/null || { cat "$log"; exit 1; }
+  sleep 0.5
+done
 dotnet test iControls.slnx --no-build

@@ -9,10 +9,17 @@ Friend Module TestHost
     ''' <summary>The SQL Server stand-in that tests/run.sh starts with example/seed.sql.</summary>
     Friend Const StandInConnection As String = "Data Source=127.0.0.1,14333;Initial Catalog=master;User ID=sa;Password=stand-in"
 
-    Friend Function NewPage(Optional query As String = "") As Page
+    ''' <summary>Sets HttpContext.Current to a request for Default.aspx; the response is written to the returned writer.</summary>
+    Friend Function NewContext(Optional query As String = "") As StringWriter
         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        HttpContext.Current = New HttpContext(New HttpRequest("Default.aspx", "http://localhost/Default.aspx", query), New HttpResponse(New StringWriter))
+        Dim output As New StringWriter
+        HttpContext.Current = New HttpContext(New HttpRequest("Default.aspx", "http://localhost/Default.aspx", query), New HttpResponse(output))
+        Return output
+    End Function
+
+    Friend Function NewPage() As Page
+        NewContext()
         Return New Page With {.AppRelativeVirtualPath = "~/Default.aspx", .EnableEventValidation = False}
     End Function
 
