@@ -18,8 +18,8 @@ Friend Module TestHost
         Return output
     End Function
 
-    Friend Function NewPage() As Page
-        NewContext()
+    Friend Function NewPage(Optional query As String = "", Optional ByRef output As StringWriter = Nothing) As Page
+        output = NewContext(query)
         Return New Page With {.AppRelativeVirtualPath = "~/Default.aspx", .EnableEventValidation = False}
     End Function
 
