@@ -81,7 +81,7 @@ Public Module TdsTokens
         WriteUInt16(s, reader.FieldCount)
         For c As Integer = 0 To reader.FieldCount - 1
             Dim col As Integer = c
-            kinds(c) = KindOf(rows.Select(Function(r) r(col)).Where(Function(v) Not TypeOf v Is DBNull), reader.GetDataTypeName(c))
+            kinds(c) = KindOf(rows.Select(Function(r) r(col)).Where(Function(v) Not TypeOf v Is DBNull).ToList(), reader.GetDataTypeName(c))
             WriteBytes(s, New Byte() {0, 0, 0, 0, 1, 0})
             Select Case kinds(c)
                 Case ColumnKind.Int32 : WriteBytes(s, New Byte() {&H26, 4})
@@ -101,7 +101,7 @@ Public Module TdsTokens
         WriteDone(s, DoneCount Or 1, SelectCommand, rows.Count)
     End Sub
 
-    Private Function KindOf(values As IEnumerable(Of Object), declared As String) As ColumnKind
+    Private Function KindOf(values As List(Of Object), declared As String) As ColumnKind
         If Not values.Any() Then Return If(declared.ToUpperInvariant().Contains("INT"), ColumnKind.Int32, ColumnKind.Text)
         If values.All(Function(v) TypeOf v Is Long) Then
             Return If(values.All(Function(v) CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue), ColumnKind.Int32, ColumnKind.Int64)
