@@ -112,10 +112,11 @@ Module iControls
     'NextNoCustom SQL function
     Friend Function GetNextNoCustom(Key As String, Tbl As String, Cond As String, DataConnStr As String, Optional TimeoutSecs As Integer = 240) As Integer
         Dim strSQL As String = "SELECT TOP 1 " & Key & " FROM " & Tbl & " " & Cond & " ORDER BY " & Key & " DESC"
-        Dim intNext As Integer = 1
+        Dim intNext As Integer = 1, DT As DataTable = Nothing
 
         On Error Resume Next
-        intNext = NZInt(ExecSQLScalarCustom(strSQL, DataConnStr, TimeoutSecs), 0) + 1
+        If ExecSQLDRCustom(strSQL, DT, DataConnStr, TimeoutSecs) < 0 Then Return -1 'Return -1 on error
+        If DT.Rows.Count > 0 Then intNext = NZInt(DT.Rows(0).Item(0), 0) + 1
         Return intNext
 
     End Function
@@ -137,7 +138,7 @@ Module iControls
             ExecSQLNonQueryCustom = -1 'Return -1 on error
             Log("ExecSQLNonQueryCustom Err ErrMsg: " & ex.Message & vbCrLf & "   SQL: " & strSQL)
         Finally
-            cn.Close()
+            If cn IsNot Nothing Then cn.Close()
             sqlCmd = Nothing
             cn = Nothing
         End Try
@@ -159,7 +160,7 @@ Module iControls
             ExecSQLScalarCustom = Nothing 'Return Nothing on error
             Log("ExecSQLScalarCustom Err ErrMsg: " & ex.Message & vbCrLf & "   SQL: " & strSQL)
         Finally
-            cn.Close()
+            If cn IsNot Nothing Then cn.Close()
             sqlCmd = Nothing
             cn = Nothing
         End Try
@@ -221,7 +222,7 @@ Error_Handler:
             ExecSQLSPNonQueryCustom = -1 'Return -1 on error
             Log("ExecSQLSPNonQueryCustom Err ErrMsg: " & ex.Message & vbCrLf & "   SPName: " & SPName)
         Finally
-            cn.Close()
+            If cn IsNot Nothing Then cn.Close()
             sqlCmd = Nothing
             cn = Nothing
         End Try
@@ -250,7 +251,7 @@ Error_Handler:
             ExecSQLSPDRCustom = -1 'Return -1 on error
             Log("ExecSQLSPDRCustom Err ErrMsg: " & ex.Message & vbCrLf & "   SPName: " & SPName)
         Finally
-            cn.Close()
+            If cn IsNot Nothing Then cn.Close()
             sqlCmd = Nothing
             cn = Nothing
             SQLDA = Nothing
@@ -293,7 +294,7 @@ Error_Handler:
         End If
         'Check how many parts of the fieldname are present and re-assemble it how we like it
         If UBound(FieldSplit) = 0 Or AllowFieldPrefix = False Then
-            Return "[" & FieldSplit(0) & "]"
+            Return "[" & FieldSplit(UBound(FieldSplit)) & "]"
         Else
             Return "[" & FieldSplit(0) & "].[" & FieldSplit(1) & "]"
         End If
@@ -379,7 +380,7 @@ Error_Handler:
         'Returns a Date value out of a DB field
         On Error Resume Next
         If Len(Value) > 0 And Value <> "#12:00:00 AM#" Then Return CDate(Value)
-        Return IIf(DefaultDate <> CDate("#12:00:00 AM#"), DefaultDate, CDate(Value))
+        Return If(DefaultDate <> CDate("#12:00:00 AM#"), DefaultDate, CDate(Value))
     End Function
 
     Friend Function NZBool(Value As Object, Optional DefaultValue As Boolean = False) As Boolean
