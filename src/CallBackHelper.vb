@@ -29,14 +29,14 @@ Public NotInheritable Class CallBackHelper
     End Sub
 
     Public Shared Sub HandleError(ByVal e As Exception)
-        iControls.Log("Err in CallBackHelper.vb: " & e.Message)
+        iControls.Log("Err in CallBackHelper.vb: " & e.ToString())
 
         Dim response As HttpResponse = GetHttpResponse()
 
         response.Clear()
         response.StatusCode = 200
         response.StatusDescription = "ERROR"
-        response.Write(e.ToString())
+        response.Write(e.Message)
         response.[End]()
     End Sub
 

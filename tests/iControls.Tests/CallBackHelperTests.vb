@@ -14,8 +14,9 @@ Public Class CallBackHelperTests
             Thread.ResetAbort()
         End Try
         Assert.Equal("ERROR", HttpContext.Current.Response.StatusDescription)
-        Assert.Contains("System.InvalidOperationException: lookup failed", output.ToString())
+        ' The caller gets the message alone; the exception's type and stack go to the log.
+        Assert.Equal("lookup failed", output.ToString())
         ' With no LogPath setting the module logs under its default folder name, relative to the working folder.
-        Assert.Contains("Err in CallBackHelper.vb: lookup failed", File.ReadAllText("C:\Log\iCtrls_" & Format(Today, "d MMM yyyy") & ".txt"))
+        Assert.Contains("Err in CallBackHelper.vb: System.InvalidOperationException: lookup failed", File.ReadAllText("C:\Log\iCtrls_" & Format(Today, "d MMM yyyy") & ".txt"))
     End Sub
 End Class
