@@ -36,8 +36,8 @@
     <ic:ConfirmationButton ID="confirmButton" runat="server" Text="Confirm" ClientSideFuncCall="clientCheck()" ConfirmationMessage="Don't you want to go on?" />
     <ic:ConfirmationLinkButton ID="confirmLink" runat="server" Text="Confirm link" />
     <ic:ConfirmationImageButton ID="confirmImage" runat="server" ImageUrl="images/ok.svg" DisabledImageURL="images/disabled.svg" />
-    <ic:SingleClickButton ID="singleClick" runat="server" Text="Single click" WaitMessage="Saving..." />
-    <ic:SingleClickConfirmationButton ID="singleClickConfirm" runat="server" Text="Single click, confirmed" ConfirmationMessage="Post once?" />
+    <ic:SingleClickButton ID="singleClick" runat="server" Text="Single click" WaitMessage="Saving..." ClientSideFuncCall="clientCheck" />
+    <ic:SingleClickConfirmationButton ID="singleClickConfirm" runat="server" Text="Single click, confirmed" ConfirmationMessage="Post once?" ClientSideFuncCall="clientCheck" />
   </fieldset>
 
   <fieldset><legend>Check box validator (J5)</legend>

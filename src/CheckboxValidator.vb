@@ -56,11 +56,9 @@ Public Class CheckboxValidator
         sb.Append(vbCrLf)
         sb.Append("function cb_verify(val) {")
         sb.Append(vbCrLf)
-        ' Finds the validator's element by its server ID, then reads its controltovalidate
-        ' attribute to reach the checkbox.
-        sb.Append("var val = document.all[document.all['")
-        sb.Append(ID)
-        sb.Append("'].controltovalidate];")
+        ' Reads the controltovalidate of the validator span passed in to reach the checkbox, so
+        ' the one function serves every validator on the page.
+        sb.Append("var val = document.all[val.controltovalidate];")
         sb.Append(vbCrLf)
         sb.Append("if ( val != null ) {")
         sb.Append(vbCrLf)

@@ -55,8 +55,9 @@ Public Property ClientSideFuncCall() As String
         Dim bCausesValidation As Boolean = CausesValidation
         Dim strFuncCall As String = ""
         If Len(ClientSideFuncCall) > 0 Then
-            ' The value is pasted in as an expression, so include the call, e.g. "checkForm()".
-            strFuncCall = "if (!" & ClientSideFuncCall & ") { return false; } "
+            ' A bare function name, as the description asks, gets "()" so it is called; an
+            ' expression that already holds a call, e.g. "checkForm()", is pasted in as it is.
+            strFuncCall = "if (!" & ClientSideFuncCall & IIf(InStr(ClientSideFuncCall, "(") > 0, "", "()") & ") { return false; } "
         End If
         If CausesValidation Then strFuncCall &= " if (typeof(Page_ClientValidate) == 'function') {if (Page_ClientValidate() == false) { return false; }} "
 

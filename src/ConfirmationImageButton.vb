@@ -67,9 +67,9 @@ Public Property ClientSideFuncCall() As String
         Dim bCausesValidation As Boolean = CausesValidation
         Dim strFuncCall As String = ""
         If Len(ClientSideFuncCall) > 0 Then
-            ' Used verbatim as a JavaScript expression, e.g. "checkForm()". A bare function name
-            ' would always count as true.
-            strFuncCall = "if (!" & ClientSideFuncCall & ") { return false; } "
+            ' A bare function name gets "()" so its result counts; an expression that already
+            ' holds a call, e.g. "checkForm()", is used verbatim.
+            strFuncCall = "if (!" & ClientSideFuncCall & IIf(InStr(ClientSideFuncCall, "(") > 0, "", "()") & ") { return false; } "
         End If
         If CausesValidation Then strFuncCall &= " if (typeof(Page_ClientValidate) == 'function') {if (Page_ClientValidate() == false) { return false; }} "
 

@@ -54,9 +54,9 @@ Public Property ClientSideFuncCall() As String
         Dim bCausesValidation As Boolean = CausesValidation
         Dim strFuncCall As String = ""
         If Len(ClientSideFuncCall) > 0 Then
-            ' Inserted as written, so a call such as "checkForm()" is needed. A bare name would
-            ' test the function object, not its result.
-            strFuncCall = "if (!" & ClientSideFuncCall & ") { return false; } "
+            ' A bare name gets "()" so its result is tested, not the function object; a call
+            ' such as "checkForm()" is inserted as written.
+            strFuncCall = "if (!" & ClientSideFuncCall & IIf(InStr(ClientSideFuncCall, "(") > 0, "", "()") & ") { return false; } "
         End If
         If CausesValidation Then strFuncCall &= " if (typeof(Page_ClientValidate) == 'function') {if (Page_ClientValidate() == false) { return false; }} "
 

@@ -44,7 +44,7 @@ Public Class SingleClickButton
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
         Dim bCausesValidation As Boolean = CausesValidation
         Dim strClientFunc As String = ""
-        If Len(ClientSideFuncCall) > 0 Then strClientFunc = "if (!" & ClientSideFuncCall & ") { return false; } "
+        If Len(ClientSideFuncCall) > 0 Then strClientFunc = "if (!" & ClientSideFuncCall & IIf(InStr(ClientSideFuncCall, "(") > 0, "", "()") & ") { return false; } "
         If CausesValidation Then strClientFunc &= " if (typeof(Page_ClientValidate) == 'function') {if (Page_ClientValidate() == false) { return false; }} "
         Me.Attributes("OnClick") = strClientFunc & " this.value = '" & Replace(WaitMessage, "'", "\'") & "';this.disabled = true;" & Me.Page.ClientScript.GetPostBackEventReference(Me, "") & ";"
         ' Turned off only while rendering so the base button adds no second validation script.

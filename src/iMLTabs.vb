@@ -426,7 +426,7 @@ Public Class iMLTabs
             Exit Sub
         End If
 
-        If Len(hfld.Value) > 0 Then '' Test for Selected TAB
+        If Len(hfld.Value) > 0 AndAlso InStr(litRenderer.Text, hfld.Value) > 0 Then '' Test for Selected TAB
             ' Every selected class is first set back to the normal one, so exactly one link
             ' carries SelectedPnTabLinkCss after this step.
             litRenderer.Text = Replace(litRenderer.Text, SelectedPnTabLinkCss, PnTabLinkCss)
@@ -444,7 +444,8 @@ Public Class iMLTabs
             "function " & OnloadId & "() {" & vbCrLf & _
             JsID & " = new MultiLevelTab('" & DivID & "','" & hfld.ClientID & "','" & TblID & "','" & PnTabCss & "','" & PnTabLastRowCss & "','" & PnTabLinkCss & "','" & SelectedPnTabLinkCss & "');" & vbCrLf & _
             JsID & ".ResetTabRow();" & vbCrLf & _
-            "window.open(document.getElementById('" & HttpUtility.JavaScriptStringEncode(hfld.Value) & "').href,'" & Target & "');" & vbCrLf & _
+            "var lnk = document.getElementById('" & HttpUtility.JavaScriptStringEncode(hfld.Value) & "');" & vbCrLf & _
+            "if (lnk && lnk.href != location.href) window.open(lnk.href,'" & Target & "');" & vbCrLf & _
             "}" & vbCrLf & _
             "if (window.onload) {" & vbCrLf & _
             "var " & HijackId & " = window.onload;" & vbCrLf & _
@@ -518,7 +519,7 @@ Public Class iMLTabs
             row.ID = TblID & panelNum.Controls.Count : panelNum.Controls.Add(row)
         End If
         If Len(lnkJScript) > 0 Then
-            lnk.Attributes.Add("onClick", lnkJScript)
+            lnk.Attributes.Add("onClick", lnkJScript & ";")
         End If
         If lnkState = TabState.Disabled Then
             ' The item script runs first, then navigation is cancelled for disabled tabs.

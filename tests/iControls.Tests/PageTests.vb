@@ -43,6 +43,8 @@ Public Class PageTests
         Dim page As PageClient = OpenPage()
         Assert.Single(Text.RegularExpressions.Regex.Matches(page.Html, "function cb_verify"))
         Assert.Contains("termsCheck.evaluationfunction = ""cb_verify"";", page.Html)
+        ' The one function reaches each validator's check box through the span it is handed.
+        Assert.Contains("var val = document.all[val.controltovalidate];", page.Html)
         Assert.DoesNotContain("evaluationfunction=", page.Html)
         page.Post("acceptTerms", "Accept")
         Assert.Equal("Terms valid: False", page.Result)
@@ -70,7 +72,7 @@ Public Class PageTests
     <Fact>
     Public Sub J7_SingleClickButtonDisablesItselfAndPostsOnce()
         Dim page As PageClient = OpenPage()
-        Assert.Equal(ClientValidation & " this.value = 'Saving...';this.disabled = true;__doPostBack('singleClick','');", page.OnClickOf("singleClick"))
+        Assert.Equal("if (!clientCheck()) { return false; } " & ClientValidation & " this.value = 'Saving...';this.disabled = true;__doPostBack('singleClick','');", page.OnClickOf("singleClick"))
         page.Post("__EVENTTARGET", "singleClick")
         Assert.Equal("SingleClickButton clicked", page.Result)
     End Sub
@@ -78,7 +80,7 @@ Public Class PageTests
     <Fact>
     Public Sub J8_SingleClickConfirmationButtonConfirmsBeforeDisabling()
         Dim page As PageClient = OpenPage()
-        Assert.Equal(ClientValidation & " if (!confirm('Post once?')) { return false; }  this.value = 'Please wait';this.disabled = true;__doPostBack('singleClickConfirm','');", page.OnClickOf("singleClickConfirm"))
+        Assert.Equal("if (!clientCheck()) { return false; } " & ClientValidation & " if (!confirm('Post once?')) { return false; }  this.value = 'Please wait';this.disabled = true;__doPostBack('singleClickConfirm','');", page.OnClickOf("singleClickConfirm"))
         page.Post("__EVENTTARGET", "singleClickConfirm")
         Assert.Equal("SingleClickConfirmationButton clicked", page.Result)
     End Sub
@@ -115,6 +117,9 @@ Public Class PageTests
     Public Sub J16_QueryStringKeySelectsItsTab()
         Dim page As PageClient = OpenPage("?%C2%ABPnTabKey%C2%BB=4")
         Assert.Matches("id=""tabs_Lnk3"" class=""SelectedMTablink""", page.Html)
-        Assert.Contains("window.open(document.getElementById('tabs_Lnk3').href,'tabFrame');", page.Html)
+        Assert.Contains("var lnk = document.getElementById('tabs_Lnk3');" & vbCrLf & "if (lnk && lnk.href != location.href) window.open(lnk.href,'tabFrame');", page.Html)
+        ' A posted selection whose link is no longer drawn leaves the bound selection in place.
+        page.Post("tabs$hfld", "tabs_Lnk9", "showLists", "Show selections")
+        Assert.Matches("id=""tabs_Lnk3"" class=""SelectedMTablink""", page.Html)
     End Sub
 End Class

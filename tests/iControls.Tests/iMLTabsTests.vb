@@ -37,12 +37,14 @@ Public Class iMLTabsTests
     <Fact>
     Public Sub DataBind_SelectKeyWinsAndDisabledTabsDoNotNavigate()
         Dim tabs As iMLTabs = NewTabs()
-        tabs.DisabledField = "Off"
-        tabs.DataBind(TabTable(8, 1), "5")
+        tabs.DisabledField = "Off" : tabs.JScriptField = "Script"
+        Dim table As DataTable = TabTable(8, 1)
+        table.Columns.Add("Script", GetType(String), "'track(this)'")
+        tabs.DataBind(table, "5")
         Dim html As String = RenderHtml(tabs)
         Assert.Equal("Tab 5", SelectedCaption(html))
-        Assert.Matches("onClick=""[^""]*;return false;""[^>]*>Tab 1<", html)
-        Assert.Matches("onClick=""if \(this.className == &#39;MTablink&#39;\) {}return tabs_Js.SetSelectedTab\(this\);""[^>]*>Tab 2<", html)
+        Assert.Matches("onClick=""track\(this\);;return false;""[^>]*>Tab 1<", html)
+        Assert.Matches("onClick=""track\(this\);if \(this.className == &#39;MTablink&#39;\) {}return tabs_Js.SetSelectedTab\(this\);""[^>]*>Tab 2<", html)
     End Sub
 
     <Fact>
