@@ -366,7 +366,7 @@ Public Class AdvAutoCompleteTextBox
     Public Property AdditionalRowPosition() As Position
         Get
             On Error Resume Next
-            Return ViewState("AdditionalRowPosition")
+            If ViewState("AdditionalRowPosition") IsNot Nothing Then Return ViewState("AdditionalRowPosition")
             Return Position.Last
         End Get
         Set(ByVal value As Position)
@@ -668,6 +668,9 @@ Public Class AdvAutoCompleteTextBox
         EnsureChildControls()
         If Len(ViewState("ResultReturn")) = 0 Then ResultReturn = 10
         If Len(JSObjName) = 0 Then JSObjName = "AutoCompleteTextBox"
+        ' connStr set in code is kept in view state, which goes to the browser: have the page encrypt it.
+        ' Mono settles that before it restores a postback's state, hence Init.
+        Page.RegisterRequiresViewStateEncryption()
         MyBase.OnInit(e)
 
     End Sub

@@ -26,7 +26,7 @@ Friend NotInheritable Class DataSourceHelper
                 If list IsNot Nothing AndAlso TypeOf list Is ITypedList Then
                     Dim typedList As ITypedList = CType(list, System.ComponentModel.ITypedList)
                     ' An empty descriptor array asks for the properties of the list's own items.
-                    Dim pdc As PropertyDescriptorCollection = typedList.GetItemProperties(New PropertyDescriptor(0) {})
+                    Dim pdc As PropertyDescriptorCollection = typedList.GetItemProperties(New PropertyDescriptor() {})
 
                     If pdc Is Nothing OrElse pdc.Count = 0 Then
                         Throw New HttpException("ListSource_Without_DataMembers")

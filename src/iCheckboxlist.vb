@@ -45,6 +45,15 @@ Public Class iCheckBoxList
         End Set
     End Property
 
+    ''' <summary>
+    ''' A connection string set in code is kept in view state, which goes to the browser, so the page
+    ''' is asked to encrypt it. Mono settles that before it restores a postback's state, hence Init.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        Page.RegisterRequiresViewStateEncryption()
+        MyBase.OnInit(e)
+    End Sub
+
 
     <Bindable(True), Category("Data"), DefaultValue("")> _
     Public Property ErrorMsg() As String
@@ -123,9 +132,7 @@ Public Property DataSelectField() As String
     End Function
     Public Function SelectedValues() As String()
         Dim strValue As String()
-        ' A value containing "|" splits into extra elements. With nothing ticked, Split returns
-        ' one empty string, not an empty array.
-        strValue = Split(SelectedValues("|"), "|")
+        strValue = (From lstItm As ListItem In Items Where lstItm.Selected Select lstItm.Value).ToArray()
         Return strValue
     End Function
     Public Sub SelectAll()

@@ -63,6 +63,15 @@ Public Class iCompositeDropDownList
         End Set
     End Property
 
+    ''' <summary>
+    ''' A connection string set in code is kept in view state, which goes to the browser, so the page
+    ''' is asked to encrypt it. Mono settles that before it restores a postback's state, hence Init.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        Page.RegisterRequiresViewStateEncryption()
+        MyBase.OnInit(e)
+    End Sub
+
     <Bindable(True), DefaultValue(""), Category("Data")> _
     Public Property ErrorMsg() As String
         Get
@@ -252,6 +261,7 @@ Public Class iCompositeDropDownList
     Public Function Populate(Optional ByVal AddRow As Boolean = False, Optional ByVal RowDescription As String = "", Optional ByVal RowKey As String = "") As Boolean
 
         Dim ret As Boolean = True
+        Dim objConn As SqlConnection = Nothing, sdr As SqlDataReader = Nothing
 
         Try
 
@@ -259,7 +269,7 @@ Public Class iCompositeDropDownList
             EnsureChildControls()
 
             'Create DB Connection
-            Dim objConn As SqlConnection = New SqlConnection(ConnectionString)
+            objConn = New SqlConnection(ConnectionString)
 
             'Create Command Object
             Dim objCmd As SqlCommand = New SqlCommand()
@@ -269,7 +279,7 @@ Public Class iCompositeDropDownList
 
             'Open Connection and Retrieve Data in Reader
             objConn.Open()
-            Dim sdr As SqlDataReader = objCmd.ExecuteReader()
+            sdr = objCmd.ExecuteReader()
 
             'Build Dropdown
             ddlList.DataTextField = _ddlListDataTextField
@@ -279,10 +289,6 @@ Public Class iCompositeDropDownList
             ddlList.Items.Clear()
             ddlList.DataSource = sdr
             ddlList.DataBind()
-
-            'Close Sdr, Cmd and Connection
-            sdr.Close()
-            objConn.Close()
 
             'If AddRow declared, add new row
             If AddRow = True Then
@@ -308,6 +314,12 @@ Public Class iCompositeDropDownList
             ' Failures are not rethrown. Callers must check the return value and read
             ' ErrorMsg.
             m_strErrorMsg = ex.Message
+
+        Finally
+
+            'Close Sdr, Cmd and Connection, also when the query or the binding failed
+            If sdr IsNot Nothing Then sdr.Close()
+            If objConn IsNot Nothing Then objConn.Close()
 
         End Try
         Return ret

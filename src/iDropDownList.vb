@@ -42,6 +42,14 @@ Public Class iDropDownList
             ViewState("connStr") = Value
         End Set
     End Property
+    ''' <summary>
+    ''' A connection string set in code is kept in view state, which goes to the browser, so the page
+    ''' is asked to encrypt it. Mono settles that before it restores a postback's state, hence Init.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        Page.RegisterRequiresViewStateEncryption()
+        MyBase.OnInit(e)
+    End Sub
     <Category("Data"), _
     DefaultValue(""), _
     Bindable(True)> _
@@ -58,21 +66,19 @@ Public Class iDropDownList
     ''' </summary>
     Public Function Populate(Optional ByVal AddRow As Boolean = False, Optional ByVal RowDescription As String = "", Optional ByVal RowKey As String = "") As Boolean
         Dim fFlag As Boolean = True
+        Dim conn As SqlClient.SqlConnection = Nothing, dtrs As SqlClient.SqlDataReader = Nothing
         Try
             Dim cmd As SqlClient.SqlCommand
-            Dim conn As New SqlClient.SqlConnection(ConnectionString)
+            conn = New SqlClient.SqlConnection(ConnectionString)
             cmd = New SqlClient.SqlCommand
             cmd.CommandText = SQLString
             cmd.CommandType = CommandType.Text
             cmd.Connection = conn
             conn.Open()
-            Dim dtrs As SqlClient.SqlDataReader = cmd.ExecuteReader
+            dtrs = cmd.ExecuteReader
             Items.Clear()
             Me.DataSource = dtrs
             Me.DataBind()
-            ' The reader is consumed during DataBind, so it is closed only afterwards.
-            dtrs.Close()
-            conn.Close()
             If AddRow = True Then
                 ' Inserted after DataBind so the placeholder sits at index 0, ahead of every bound
                 ' row.
@@ -82,6 +88,11 @@ Public Class iDropDownList
             fFlag = False
             ' Kept in a plain field, so the message lasts only for the current request.
             m_strErrorMsg = ex.Message
+        Finally
+            ' The reader is consumed during DataBind, so it is closed only afterwards, and also
+            ' when the query or the binding fails, so the pooled connection is given back.
+            If dtrs IsNot Nothing Then dtrs.Close()
+            If conn IsNot Nothing Then conn.Close()
         End Try
         Return fFlag
     End Function

@@ -42,6 +42,14 @@ Public Property ConnectionString() As String
             ViewState("connStr") = Value
         End Set
     End Property
+    ''' <summary>
+    ''' A connection string set in code is kept in view state, which goes to the browser, so the page
+    ''' is asked to encrypt it. Mono settles that before it restores a postback's state, hence Init.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        Page.RegisterRequiresViewStateEncryption()
+        MyBase.OnInit(e)
+    End Sub
     <Category("Data"), _
     DefaultValue(""), _
     Bindable(True)> _
@@ -119,8 +127,7 @@ Public Property ConnectionString() As String
         Return Str
     End Function
     Public Function SelectedValues() As String()
-        ' Built by joining the values with "|" and splitting on it again.
-        Dim strArr() As String = Split(SelectedValues("|"), "|")
+        Dim strArr() As String = (From li As ListItem In Items Where li.Selected Select li.Value).ToArray()
         Return strArr
     End Function
     Public Sub SelectAll()

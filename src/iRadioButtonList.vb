@@ -53,6 +53,15 @@ Public Class iRadioButtonList
     End Property
 
     ''' <summary>
+    ''' A connection string set in code is kept in view state, which goes to the browser, so the page
+    ''' is asked to encrypt it. Mono settles that before it restores a postback's state, hence Init.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        Page.RegisterRequiresViewStateEncryption()
+        MyBase.OnInit(e)
+    End Sub
+
+    ''' <summary>
     ''' Held in a plain field, not ViewState, so it only reports a failure from Populate during
     ''' the same request.
     ''' </summary>
@@ -139,7 +148,7 @@ Public Class iRadioButtonList
     End Function
 
     Public Function SelectedValues() As String()
-        Dim li() As String = Split(SelectedValues("|"), "|")
+        Dim li() As String = (From item As ListItem In Me.Items Where item.Selected Select item.Value).ToArray()
         Return li
     End Function
 

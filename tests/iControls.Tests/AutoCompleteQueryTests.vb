@@ -39,4 +39,18 @@ Public Class AutoCompleteQueryTests
             Assert.Equal(expected, Answer(box, "e"))
         Next
     End Sub
+
+    <Fact>
+    Public Sub ADataSetSourceIsReadThroughItsFirstTable()
+        Dim output As StringWriter = NewContext()
+        Dim ds As New DataSet
+        ds.Tables.Add("Fruit")
+        Dim box As New AdvAutoCompleteTextBox With {.DataSource = ds}
+        Try
+            box.BindData()
+        Catch ex As ThreadAbortException
+            Thread.ResetAbort()
+        End Try
+        Assert.Equal("", output.ToString())
+    End Sub
 End Class

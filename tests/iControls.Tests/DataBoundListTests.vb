@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports Xunit
 
@@ -18,6 +20,32 @@ Public Class DataBoundListTests
         Dim ddl As New iDropDownList With {.ConnectionString = StandInConnection, .SQLString = "SELECT FruitID FROM NoSuchTable"}
         Assert.False(ddl.Populate())
         Assert.Contains("NoSuchTable", ddl.ErrorMsg)
+    End Sub
+
+    <Fact>
+    Public Sub AConnectionStringSetInCodeCannotBeReadFromViewState()
+        Dim output As IO.StringWriter = Nothing
+        Dim page As Page = NewPage(, output)
+        Dim list As New iCheckBoxList With {.ID = "cbl"}
+        page.Controls.Add(New HtmlControls.HtmlForm) : page.Controls(0).Controls.Add(list)
+        AddHandler page.Load, Sub() list.ConnectionString = StandInConnection
+        page.ProcessRequest(Web.HttpContext.Current)
+        Dim viewState As String = Regex.Match(output.ToString(), "id=""__VIEWSTATE"" value=""([^""]+)""").Groups(1).Value
+        Assert.NotEmpty(viewState)
+        Assert.DoesNotContain("Password", Text.Encoding.UTF8.GetString(Convert.FromBase64String(viewState)))
+    End Sub
+
+    <Fact>
+    Public Sub PopulateGivesItsConnectionBackWhenBindingFails()
+        ' With a pool of one, a connection left open by a failed Populate makes the next one time out.
+        Dim pooled As String = StandInConnection & ";Max Pool Size=1;Connect Timeout=3;Application Name=PopulateFails"
+        Dim ddl As New iDropDownList With {.ConnectionString = pooled, .SQLString = FruitSql, .DataTextField = "NoSuchField"}
+        Dim colour As New iCompositeDropDownList With {.ConnectionString = pooled, .SQLString = FruitSql, .DataTextField = "NoSuchField"}
+        Assert.False(ddl.Populate())
+        Assert.False(colour.Populate())
+        ddl.DataTextField = "FruitName" : colour.DataTextField = "FruitName"
+        Assert.True(ddl.Populate(), ddl.ErrorMsg)
+        Assert.True(colour.Populate(), colour.ErrorMsg)
     End Sub
 
     <Theory>
@@ -41,6 +69,7 @@ Public Class DataBoundListTests
         Assert.Equal(18, list.SelectedCount())
         list.DeselectAll()
         Assert.Equal("", list.SelectedValues(","))
+        Assert.Empty(list.SelectedValues())
         Assert.Empty(list.SelectedIndexes())
     End Sub
 End Class
