@@ -45,8 +45,7 @@ Public NotInheritable Class CallBackHelper
 
         Try
             response = Current.Response
-        Catch ex2 As NullReferenceException
-            Dim ex As NullReferenceException = ex2
+        Catch ex As NullReferenceException
             Throw New Exception("CallBackHelper could not access current HttpResponse object", ex)
         End Try
         Return response
@@ -57,8 +56,7 @@ Public NotInheritable Class CallBackHelper
 
         Try
             request = Current.Request
-        Catch ex2 As NullReferenceException
-            Dim ex As NullReferenceException = ex2
+        Catch ex As NullReferenceException
             Throw New Exception("CallBackHelper could not access current HttpRequest object", ex)
         End Try
         Return request
