@@ -225,9 +225,7 @@ Public Class iMLTabs
 #Region " New Properties "
     Public Property Text As String
         Get
-            Dim BuiltIn As String = ""
-
-            Return BuiltIn
+            Return ""
         End Get
         Set(value As String)
 
@@ -389,20 +387,20 @@ Public Class iMLTabs
             Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "MultiLevelTabs", js.ToString)
         End If
     End Sub
-    Private Sub BeautifyMultiTabs(ByRef panelNum As WebControls.Panel)
-        Dim PnlCtlr, TdCtlr, TheRow As Integer : TheRow = -1
-        For PnlCtlr = 0 To panelNum.Controls.Count - 1
-            For Each cell As HtmlControls.HtmlTableCell In panelNum.Controls(PnlCtlr).Controls(0).Controls
+    Private Sub BeautifyMultiTabs(ByRef tabPanel As WebControls.Panel)
+        Dim PnlCtlr, TheRow As Integer : TheRow = -1
+        For PnlCtlr = 0 To tabPanel.Controls.Count - 1
+            For Each cell As HtmlControls.HtmlTableCell In tabPanel.Controls(PnlCtlr).Controls(0).Controls
                 If InStr(CType(cell.Controls(0), WebControls.HyperLink).CssClass, SelectedPnTabLinkCss, CompareMethod.Text) > 0 Then
-                    TheRow = PnlCtlr : PnlCtlr = panelNum.Controls.Count
+                    TheRow = PnlCtlr : PnlCtlr = tabPanel.Controls.Count
                     Exit For
                 End If
             Next
         Next
-        Dim mRow As HtmlControls.HtmlTable = panelNum.Controls(TheRow)
+        Dim mRow As HtmlControls.HtmlTable = tabPanel.Controls(TheRow)
         mRow.Attributes("class") = PnTabLastRowCss
-        panelNum.Controls.RemoveAt(TheRow)
-        panelNum.Controls.Add(mRow)
+        tabPanel.Controls.RemoveAt(TheRow)
+        tabPanel.Controls.Add(mRow)
     End Sub
     Protected Overrides Sub OnInit(e As EventArgs)
         ' SelectedKey is read from the query string on every request, replacing any earlier value.
@@ -465,23 +463,23 @@ Public Class iMLTabs
 #End Region
     Private Function FixURL(ByVal URL As String) As String
         Dim QMark As Integer
-        Dim BuiltIn As String
+        Dim Query As String
         ' Treating "?" as "&" lets the page part and each pair be found by splitting on "&" alone.
         ' Names and values are encoded separately, and each part is split only at its first "=".
         URL = Replace(URL, "?", "&")
         QMark = InStr(URL, "&")
-        BuiltIn = Mid(URL, QMark + 1)
-        Dim Seperator() As String = BuiltIn.Split("&"c)
+        Query = Mid(URL, QMark + 1)
+        Dim Pairs() As String = Query.Split("&"c)
 
-        Dim element As String, Elements() As String
+        Dim Pair As String, NameValue() As String
         URL = ResolveUrl(Left(URL, QMark))
-        For Each element In Seperator
-            If Len(element) = 0 Then Continue For
-            Elements = Split(element, "=", 2)
-            If Elements.Length = 2 Then
-                URL &= "&" & Web.HttpContext.Current.Server.UrlEncode(Elements(0)) & "=" & Web.HttpContext.Current.Server.UrlEncode(Elements(1))
+        For Each Pair In Pairs
+            If Len(Pair) = 0 Then Continue For
+            NameValue = Split(Pair, "=", 2)
+            If NameValue.Length = 2 Then
+                URL &= "&" & Web.HttpContext.Current.Server.UrlEncode(NameValue(0)) & "=" & Web.HttpContext.Current.Server.UrlEncode(NameValue(1))
             Else
-                URL &= "&" & Web.HttpContext.Current.Server.UrlEncode(Elements(0))
+                URL &= "&" & Web.HttpContext.Current.Server.UrlEncode(NameValue(0))
             End If
 
         Next
@@ -491,24 +489,24 @@ Public Class iMLTabs
         URL = Replace(URL, "&&", "?")
         Return URL
     End Function
-    Private Sub AddLinkToMultiPanel(ByRef panelNum As WebControls.Panel, ByVal PageName As String, ByVal strQueryString As String, ByVal tabLinkID As String, _
-                               ByVal lnkText As String, ByVal lnkTarget As String, ByVal lnkCss As String, ByVal lnkState As TabState, ByVal lnkJScript As String, ByVal fixTab As Integer)
+    Private Sub AddLinkToMultiPanel(ByRef tabPanel As WebControls.Panel, ByVal PageName As String, ByVal strQueryString As String, ByVal tabLinkID As String, _
+                               ByVal lnkText As String, ByVal lnkTarget As String, ByVal lnkCss As String, ByVal lnkState As TabState, ByVal lnkJScript As String, ByVal tabsPerRow As Integer)
         ' Wrap the link in a table cell
-        Dim Fix_Tab As Boolean = False, mCell As New HtmlControls.HtmlTableCell, lnk As New WebControls.HyperLink
+        Dim cellAdded As Boolean = False, mCell As New HtmlControls.HtmlTableCell, lnk As New WebControls.HyperLink
         With lnk
             .ID = tabLinkID : .CssClass = lnkCss : .Text = lnkText : .Target = lnkTarget
             If lnkState = TabState.Disabled Then .Enabled = False
             .NavigateUrl = FixURL(PageName & strQueryString)
         End With
         mCell.Controls.Add(lnk)
-        If panelNum.Controls.Count > 0 Then
-            ' A cell is added to the last table until that table reaches fixTab cells. After that,
+        If tabPanel.Controls.Count > 0 Then
+            ' A cell is added to the last table until that table reaches tabsPerRow cells. After that,
             ' a new table is started.
-            If panelNum.Controls(panelNum.Controls.Count - 1).Controls(0).Controls.Count < fixTab Then
-                panelNum.Controls(panelNum.Controls.Count - 1).Controls(0).Controls.Add(mCell) : Fix_Tab = True
+            If tabPanel.Controls(tabPanel.Controls.Count - 1).Controls(0).Controls.Count < tabsPerRow Then
+                tabPanel.Controls(tabPanel.Controls.Count - 1).Controls(0).Controls.Add(mCell) : cellAdded = True
             End If
         End If
-        If Not Fix_Tab Then
+        If Not cellAdded Then
             '' Wrap each row in it's own table
             Dim row As New HtmlControls.HtmlTable()
             row.CellSpacing = 0 : row.CellPadding = 0 : row.Border = 0
@@ -516,7 +514,7 @@ Public Class iMLTabs
             row.Controls(0).Controls.Add(mCell)
             ' Tables are numbered TblID0, TblID1 and so on, in order. The client object is given
             ' TblID as the common prefix.
-            row.ID = TblID & panelNum.Controls.Count : panelNum.Controls.Add(row)
+            row.ID = TblID & tabPanel.Controls.Count : tabPanel.Controls.Add(row)
         End If
         If Len(lnkJScript) > 0 Then
             lnk.Attributes.Add("onClick", lnkJScript & ";")
