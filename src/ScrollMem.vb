@@ -65,11 +65,10 @@ Public Class ScrollMem
         Dim strSL_EL As String = "document.getElementById('" & hidScrollLeft.ClientID & "')"
         ' Script names are prefixed with the control ID so two ScrollMem controls with different
         ' IDs on one page do not overwrite each other's functions.
-        Dim OrgScrollScript As String = Me.ID & "_SMSSP"
-        Dim OrgLoadScript As String = Me.ID & "_SMLSP"
+        Dim SaveScrollFunc As String = Me.ID & "_SMSSP"
+        Dim RestoreScrollFunc As String = Me.ID & "_SMLSP"
         Dim oldOnLoadVar As String = Me.ID & "_HJK"
-        Dim newOnLoadVar As String = Me.ID & "_OL"
-        Dim scriptBody As String = "function " & OrgScrollScript & "() {" & _
+        Dim scriptBody As String = "function " & SaveScrollFunc & "() {" & _
                                     "var scrollY;" & _
                                     "var scrollX;" & _
                                     "scrollY = " & strEL & ".scrollTop;" & _
@@ -77,19 +76,19 @@ Public Class ScrollMem
                                     strST_EL & ".value = scrollY;" & _
                                     strSL_EL & ".value = scrollX;" & _
                                     "}" & _
-                                    "function " & OrgLoadScript & "() { " & _
+                                    "function " & RestoreScrollFunc & "() { " & _
                                     IIf(TrackScrollTop, strEL & ".scrollTop = " & strST_EL & ".value;", "") & _
                                     IIf(TrackScrollLeft, strEL & ".scrollLeft = " & strSL_EL & ".value;", "") & _
                                     "}" & _
-                                    strEL & ".onscroll = " & OrgScrollScript & ";" & _
-                                    strEL & ".onclick = " & OrgScrollScript & ";" & _
-                                    strEL & ".onkeypress = " & OrgScrollScript & ";" & _
+                                    strEL & ".onscroll = " & SaveScrollFunc & ";" & _
+                                    strEL & ".onclick = " & SaveScrollFunc & ";" & _
+                                    strEL & ".onkeypress = " & SaveScrollFunc & ";" & _
                                     "if (window.onload) {" & vbNewLine & _
                                     "var " & oldOnLoadVar & " = window.onload;" & vbNewLine & _
                                     "window.onload = function() {" & vbNewLine & _
                                     oldOnLoadVar & "();" & vbNewLine & _
-                                    OrgLoadScript & "();}" & vbNewLine & _
-                                    "} else { window.onload = " & OrgLoadScript & "; }"
+                                    RestoreScrollFunc & "();}" & vbNewLine & _
+                                    "} else { window.onload = " & RestoreScrollFunc & "; }"
         Page.ClientScript.RegisterStartupScript(Me.GetType(), "scrollDetect" & Me.ID, "<script>" & scriptBody & "</script>")
         EnsureChildControls()
         MyBase.Render(writer)
