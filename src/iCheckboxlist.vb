@@ -97,16 +97,16 @@ Public Property DataSelectField() As String
     Public Function SelectedIndexes() As Integer()
         ' Sized for every item, then trimmed to the number found. With nothing ticked, ReDim to -1
         ' leaves an empty array.
-        Dim lstItm(Items.Count - 1) As Integer
-        Dim int As Integer = 0, intC As Integer
-        For intC = 0 To Items.Count - 1
-            If Items(intC).Selected Then
-                lstItm(int) = intC
-                int += 1
+        Dim intIndexes(Items.Count - 1) As Integer
+        Dim intCount As Integer = 0, intItm As Integer
+        For intItm = 0 To Items.Count - 1
+            If Items(intItm).Selected Then
+                intIndexes(intCount) = intItm
+                intCount += 1
             End If
         Next
-        ReDim Preserve lstItm(int - 1)
-        Return lstItm
+        ReDim Preserve intIndexes(intCount - 1)
+        Return intIndexes
     End Function
     Public Function SelectedItems() As ListItemCollection
         Dim lstRet As New ListItemCollection

@@ -73,11 +73,11 @@ Public Property ConnectionString() As String
         End Set
     End Property
     Public Function SelectedCount() As Integer
-        Dim lngCount As Integer = 0
+        Dim count As Integer = 0
         For Each li As ListItem In Items
-            lngCount += IIf(li.Selected = True, 1, 0)
+            count += IIf(li.Selected = True, 1, 0)
         Next
-        Return lngCount
+        Return count
     End Function
     Public Function SelectedIndexes(ByVal Delimiter As String) As String
         Dim Str As String = ""
@@ -93,19 +93,19 @@ Public Property ConnectionString() As String
         Return Str
     End Function
     Public Function SelectedIndexes() As Integer()
-        Dim x(Items.Count - 1) As Integer
+        Dim indexes(Items.Count - 1) As Integer
         Dim n As Integer
-        Dim m As Integer = 0
+        Dim count As Integer = 0
         For n = 0 To Items.Count - 1
             If Items(n).Selected = True Then
-                x(m) = n
-                m += 1
+                indexes(count) = n
+                count += 1
             End If
         Next
-        ' Trims the array to the selected count; with nothing selected, x(-1) yields an empty
-        ' array.
-        ReDim Preserve x(m - 1)
-        Return x
+        ' Trims the array to the selected count; with nothing selected, indexes(-1) yields an
+        ' empty array.
+        ReDim Preserve indexes(count - 1)
+        Return indexes
     End Function
     Public Function SelectedItems() As ListItemCollection
         Dim lic As New ListItemCollection

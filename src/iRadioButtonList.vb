@@ -87,11 +87,11 @@ Public Class iRadioButtonList
 
     Public Function SelectedCount() As Integer
         Dim li As ListItem
-        Dim isCount As Integer = 0
+        Dim iCount As Integer = 0
         For Each li In Items
-            isCount += IIf(li.Selected, 1, 0)
+            iCount += IIf(li.Selected, 1, 0)
         Next
-        Return isCount
+        Return iCount
     End Function
 
     ''' <summary>
@@ -99,14 +99,14 @@ Public Class iRadioButtonList
     ''' delimiter to give "1,3". With no selection the result is "".
     ''' </summary>
     Public Function SelectedIndexes(ByVal Delimiter As String) As String
-        Dim li As String = ""
+        Dim indexes As String = ""
         For i As Integer = 0 To Items.Count - 1
             If Items(i).Selected Then
-                li &= Delimiter & i
+                indexes &= Delimiter & i
             End If
         Next
-        li = Mid(li, Len(Delimiter) + 1)
-        Return li
+        indexes = Mid(indexes, Len(Delimiter) + 1)
+        Return indexes
     End Function
 
     ''' <summary>
@@ -114,16 +114,16 @@ Public Class iRadioButtonList
     ''' ReDim to -1 leaves an empty array.
     ''' </summary>
     Public Function SelectedIndexes() As Integer()
-        Dim li(Items.Count - 1) As Integer
+        Dim indexes(Items.Count - 1) As Integer
         Dim iCount As Integer = 0
         For i As Integer = 0 To Items.Count - 1
             If Items(i).Selected Then
-                li(iCount) = i
+                indexes(iCount) = i
                 iCount += 1
             End If
         Next
-        ReDim Preserve li(iCount - 1)
-        Return li
+        ReDim Preserve indexes(iCount - 1)
+        Return indexes
     End Function
 
     Public Function SelectedItems() As ListItemCollection
@@ -137,19 +137,19 @@ Public Class iRadioButtonList
     End Function
 
     Public Function SelectedValues(ByVal Delimiter As String) As String
-        Dim li As String = ""
+        Dim values As String = ""
         For Each item As ListItem In Me.Items
             If item.Selected Then
-                li &= Delimiter & item.Value
+                values &= Delimiter & item.Value
             End If
         Next
-        li = Mid(li, Len(Delimiter) + 1)
-        Return li
+        values = Mid(values, Len(Delimiter) + 1)
+        Return values
     End Function
 
     Public Function SelectedValues() As String()
-        Dim li() As String = (From item As ListItem In Me.Items Where item.Selected Select item.Value).ToArray()
-        Return li
+        Dim values() As String = (From item As ListItem In Me.Items Where item.Selected Select item.Value).ToArray()
+        Return values
     End Function
 
     Public Sub SelectAll()
