@@ -450,7 +450,7 @@ Public Class AdvAutoCompleteTextBox
     Protected Overrides Sub Render(ByVal output As HtmlTextWriter)
         EnsureChildControls()
 
-        Dim mys As String
+        Dim script As String
 
         If Me.Width.Value > 0 Then
             actb.Style("width") = Me.Width.ToString
@@ -458,7 +458,7 @@ Public Class AdvAutoCompleteTextBox
         If Me.Height.Value > 0 Then actb.Style("height") = Me.Height.ToString
 
         btn.Style.Add("display", "none")  'for new position
-        mys = "<div id='" & DivId & "'></div>" _
+        script = "<div id='" & DivId & "'></div>" _
             & "<img id='" & ImgId & "' src='" & Me.BzImgPath & "' style='display:none;' alt='wait'></img>" & vbCrLf _
             & "<script>" & vbCrLf _
                 & "var " & Me.JsID & ";" & vbCrLf _
@@ -477,11 +477,11 @@ Public Class AdvAutoCompleteTextBox
                 & Me.JsID & ".NoSelectionClass='" & Me.NoSelectionCssClass & "';" & vbCrLf _
                 & Me.JsID & ".SelectedItemClass='" & Me.ItemSelectedCssClass & "';" & vbCrLf
         If Len(hfld.Value) > 0 Then
-            mys = mys & Me.JsID & ".SetTextBoxCss();" & vbCrLf
+            script = script & Me.JsID & ".SetTextBoxCss();" & vbCrLf
         End If
         'Add Appendscript here
-        mys = mys & Me.AppendScript        
-        mys = mys & "}" & vbCrLf _
+        script = script & Me.AppendScript        
+        script = script & "}" & vbCrLf _
             & "if (window.onload) {" & vbCrLf _
             & "var " & Me.HijackId & " = window.onload;" & vbCrLf _
             & "window.onload = function() {" & vbCrLf _
@@ -489,7 +489,7 @@ Public Class AdvAutoCompleteTextBox
             & Me.OnloadId & "();}" & vbCrLf _
             & "} else { window.onload = " & Me.OnloadId & "; }" & vbCrLf _
             & "</script>"
-        Page.ClientScript.RegisterStartupScript(Me.GetType(), Me.UniqueID, mys)
+        Page.ClientScript.RegisterStartupScript(Me.GetType(), Me.UniqueID, script)
         actb.Attributes.Add("AutoComplete", "off")
 
         MyBase.Render(output)
@@ -560,12 +560,10 @@ Public Class AdvAutoCompleteTextBox
         Dim resolvedDataSource As IEnumerable = DataSourceHelper.GetResolvedDataSource(Me.DataSource, Me.DataMember)
         Dim builder As New StringBuilder()
         Dim hasTextField As Boolean
-        Dim hasFormat As Boolean
         Dim hasValueField As Boolean
 
         If (resolvedDataSource IsNot Nothing) Then
             hasTextField = False
-            hasFormat = False
             hasValueField = False
 
             Dim textField As String = Me.DataTextField
@@ -576,9 +574,6 @@ Public Class AdvAutoCompleteTextBox
             End If
             If (valueField.Length <> 0) Then
                 hasValueField = True
-            End If
-            If (formatString.Length <> 0) Then
-                hasFormat = True
             End If
             For Each item As Object In resolvedDataSource
                 If hasTextField AndAlso hasValueField Then
@@ -632,10 +627,10 @@ Public Class AdvAutoCompleteTextBox
             Return
         End If
 
-        Dim mys As New StringBuilder
-        mys.AppendFormat("<script type='text/javascript' src='{0}'></script>", Me.ScriptPath)
+        Dim script As New StringBuilder
+        script.AppendFormat("<script type='text/javascript' src='{0}'></script>", Me.ScriptPath)
 
-        Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), Me.JSObjName, mys.ToString)
+        Me.Page.ClientScript.RegisterClientScriptBlock(Me.GetType(), Me.JSObjName, script.ToString)
     End Sub
 
     Public Overrides Property Width() As Unit
