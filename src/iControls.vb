@@ -395,11 +395,11 @@ Error_Handler:
         On Error GoTo ErrLog
         If Len(LogDir) <= 0 Then LogDir = "C:\Log"
         Dim logFile As String = LogDir & "\iCtrls_" & Format(Today, "d MMM yyyy") & ".txt"
-        Dim srtWriter As System.IO.TextWriter = File.AppendText(logFile)
-        srtWriter.Write(Now & " -> " & strData & vbCrLf)
-        srtWriter.Close()
+        Dim logWriter As System.IO.TextWriter = File.AppendText(logFile)
+        logWriter.Write(Now & " -> " & strData & vbCrLf)
+        logWriter.Close()
 ErrLog:
-        srtWriter = Nothing
+        logWriter = Nothing
     End Function
 
 End Module
