@@ -2,7 +2,7 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI
 Imports System.ComponentModel
 Imports System.ComponentModel.Design
-Imports System.Web.UI.design
+Imports System.Web.UI.Design
 ''' <summary>
 ''' Image button that runs an optional client function, client validation and a confirm dialog
 ''' before posting back. Any false result cancels the click.
@@ -13,7 +13,6 @@ Public Class ConfirmationImageButton
     Inherits ImageButton
     Private _confMsg As String = "Are you sure?"
     Private _ShowConfMsg As Boolean = True
-    Private _CausesValidation As Boolean = True
 
     <Bindable(True), Category("Confirmation")> _
     Public Property ConfirmationMessage() As String

@@ -13,7 +13,6 @@ Public Class ConfirmationLinkButton
 
     Private _confMsg As String = "Are you sure?"
     Private _ShowConfMsg As Boolean = True
-    Private _CausesValidation As Boolean = True
 
     <Bindable(True), Category("Confirmation")> _
     Public Property ConfirmationMessage() As String
