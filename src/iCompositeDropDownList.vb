@@ -349,7 +349,7 @@ Public Class iCompositeDropDownList
         End If
     End Sub
 
-    Private Sub RegisterReqtClientScripts()
+    Private Sub RegisterRequiredClientScripts()
 
         Dim strStartupScript As String
         ' The script is built from this instance's hide option. It is registered under one key
@@ -365,7 +365,7 @@ Public Class iCompositeDropDownList
     End Sub
 
     Protected Overrides Sub Render(ByVal output As HtmlTextWriter)
-        RegisterReqtClientScripts()
+        RegisterRequiredClientScripts()
         EnsureChildControls()
         MyBase.Render(output)
     End Sub
