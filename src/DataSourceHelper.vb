@@ -24,7 +24,7 @@ Friend NotInheritable Class DataSourceHelper
                 End If
 
                 If list IsNot Nothing AndAlso TypeOf list Is ITypedList Then
-                    Dim typedList As ITypedList = CType(list, System.ComponentModel.ITypedList)
+                    Dim typedList As ITypedList = CType(list, ITypedList)
                     ' An empty descriptor array asks for the properties of the list's own items.
                     Dim pdc As PropertyDescriptorCollection = typedList.GetItemProperties(New PropertyDescriptor() {})
 
@@ -40,8 +40,7 @@ Friend NotInheritable Class DataSourceHelper
                         End If
                         If pd IsNot Nothing Then
                             ' The member value is read from the first list entry.
-                            Dim o As Object = list(0)
-                            Dim v As Object = pd.GetValue(o)
+                            Dim v As Object = pd.GetValue(list(0))
                             If v IsNot Nothing AndAlso TypeOf v Is IEnumerable Then
                                 Return CType(v, IEnumerable)
                             End If
